@@ -1,0 +1,2 @@
+Public Class HTMLViewer
+End Class
