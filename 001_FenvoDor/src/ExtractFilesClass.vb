@@ -31,7 +31,7 @@ Public Class ExtractFilesClass
         ' Only an .exe path, matched case-insensitively, with ExtractionForce 0 is launched;
         ' anything else returns False without starting a process.
         If ExtractionForce = 0 And Pathname.ToLower.EndsWith(".exe") Then
-            Prog.FileName = Pathname
+            Prog.FileName = IO.Path.Combine(CurrentFolder, Pathname)
             Prog.WorkingDirectory = CurrentFolder
 
             ECSproc = Process.Start(Prog)

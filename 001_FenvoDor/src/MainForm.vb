@@ -72,6 +72,7 @@ Public Class MainForm
 
         DownloadStatus = DownloadStatusType.AllDone
         SetFormForDownload(False)
+        DownloadStatus = DownloadStatusType.Off
     End Sub
 
     Private Sub SetFormForDownload(Download As Boolean)

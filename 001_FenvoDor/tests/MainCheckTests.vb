@@ -79,4 +79,59 @@ Public Class MainCheckTests
         Assert.Equal(Force, DisplayForm)
         Assert.Equal(Not Force, LogEntries.Last.EndsWith(" - updates disabled"))
     End Sub
+
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub RemindDateStopsOnlyASilentCheck(ByVal Force As Boolean)
+        SaveSetting(UniqueName, "Wait Until", "Next Date to Check", Date.Today.AddDays(7))
+        Check(Site("main", "[Updates Enabled]", "Allow User Updates=TRUE", "[Updates Available]", "1_Name=Tools_1"), "", Force)
+        Assert.Equal(Force, DisplayForm)
+    End Sub
+
+    ''' <summary>
+    ''' Step 1 as btnDownload_Click runs it once confirmed, waiting until the download chain ends.
+    ''' </summary>
+    Private Shared Sub Download(ByVal Form As MainForm)
+        Dim Field = Function(Name As String) GetType(MainForm).GetField(Name, BindingFlags.NonPublic Or BindingFlags.Instance)
+        Form.btnInstall.Enabled = False
+        Field("m_DownloadStatus").SetValue(Form, [Enum].ToObject(Field("m_DownloadStatus").FieldType, 2))
+        Field("m_DownloadLastIndex").SetValue(Form, FileDownloadCount)
+        Field("CurrentDownload").SetValue(Form, New GetWebFileClass(GetWebFileClass.GetWebFileType.SilentBinary))
+        Form.CurrentDownload_RunWorkerCompleted(Nothing, Nothing)
+        Dim Deadline As Date = Now.AddSeconds(10)
+        While CInt(Field("m_DownloadStatus").GetValue(Form)) <> 0 And Now < Deadline
+            Application.DoEvents()
+        End While
+    End Sub
+
+    <Theory>
+    <InlineData("")>
+    <InlineData("Tools_1.part02.rar")>
+    Public Sub DownloadFetchesEveryPartInTurnUntilOneFails(ByVal Missing As String)
+        Dim Parts() As String = {"Tools_1.part01.exe", "Tools_1.part02.rar", "Tools_1.part03.rar"}
+        Dim Main As String = Site("main", "[Updates Enabled]", "Allow User Updates=TRUE", "[Updates Available]", "1_Name=Tools_1", "1_Count=3")
+        For Each Part As String In Parts.Except({Missing})
+            File.WriteAllText(Path.Combine(Main, Part), Part)
+        Next
+        Check(Main, "")
+        For Each Part As String In Parts
+            File.Delete(Path.Combine(TempFolder, Part))
+        Next
+        Using Form As New MainForm
+            Download(Form)
+            Assert.Equal(Missing = "", Form.btnInstall.Enabled)
+            Assert.Equal(If(Missing = "", "Close Application and click the 'Step 2 - Install Files' button", "Unable to download all files ..."), Form.lblSecondary.Text)
+        End Using
+        Assert.Equal(If(Missing = "", Parts, {Parts(0)}), Parts.Where(Function(Part) File.Exists(Path.Combine(TempFolder, Part))))
+    End Sub
+
+    <Fact>
+    Public Sub ManualDownloadPageLinksEveryFileUnderTheSite()
+        Dim Page As String = CreateHTMLDownload("http://127.0.0.1:8731/", {"Tools_1.part01.exe", "Tools_1.part02.rar"})
+        Assert.Contains("<a href=""http://127.0.0.1:8731/Tools_1.part01.exe"" target=""_blank"">Tools_1.part01.exe</a>", Page)
+        Assert.Contains("<a href=""http://127.0.0.1:8731/Tools_1.part02.rar"" target=""_blank"">Tools_1.part02.rar</a>", Page)
+        Assert.DoesNotContain("filename.ext", Page)
+        Assert.DoesNotContain("<style />", Page)
+    End Sub
 End Class
