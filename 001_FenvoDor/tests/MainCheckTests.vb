@@ -7,14 +7,14 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Runs the update check as MainForm does, against site folders and an INI that each test writes.
+''' Runs the updater as MainForm does, against site folders and an INI that each test writes.
 ''' </summary>
 Public Class MainCheckTests
     Implements IDisposable
     Private ReadOnly Root As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
 
     Public Sub New()
-        Environment.SetEnvironmentVariable("TEMP", Path.GetTempPath())
+        Environment.SetEnvironmentVariable("TEMP", Root)
         Environment.SetEnvironmentVariable("USERNAME", "Tester")
         Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows\CurrentVersion\Internet Settings").Close()
         CType(GetType(IniFile).Assembly.GetType("FenvoDor.MainCode").GetField("lstRemoteFiles", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), IList).Clear()
@@ -133,5 +133,58 @@ Public Class MainCheckTests
         Assert.Contains("<a href=""http://127.0.0.1:8731/Tools_1.part02.rar"" target=""_blank"">Tools_1.part02.rar</a>", Page)
         Assert.DoesNotContain("filename.ext", Page)
         Assert.DoesNotContain("<style />", Page)
+    End Sub
+
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub CloseStoresTheChosenRemindDateOrClearsIt(ByVal DelayShown As Boolean)
+        Dim Name As String = UniqueName
+        Check(Site("main", "[Updates Enabled]", "Allow User Updates=TRUE", "[Updates Available]", "1_Name=Tools_1"), "")
+        Using Form As New MainForm
+            AddHandler Form.Load, Sub()
+                                      LocalFolder = Root
+                                      UniqueName = Name
+                                  End Sub
+            Form.Show()
+            Dim Deadline As Date = Now.AddSeconds(10)
+            While Form.lblPrimary.Text <> "Tools_1 is available" And Now < Deadline
+                Application.DoEvents()
+            End While
+            SaveSetting(Name, "Wait Until", "Next Date to Check", Date.Today.AddDays(1))
+            Form.cboDelay.SelectedIndex = 1
+            Form.cboDelay.Visible = DelayShown
+            GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form.btnClose, {EventArgs.Empty})
+        End Using
+        Assert.Equal(If(DelayShown, CStr(Date.Today.AddDays(7)), "none"), GetSetting(Name, "Wait Until", "Next Date to Check", "none"))
+    End Sub
+
+    <Fact>
+    Public Sub ErrorLogListsEveryLoggedLine()
+        LogEntries.Add("0.1 - logged line")
+        Dim Shown() As String = Nothing
+        Dim Reader As EventHandler = Sub()
+                                         Dim Log As ResultForm = Application.OpenForms.OfType(Of ResultForm).FirstOrDefault
+                                         If Log Is Nothing OrElse Not Log.Visible Then Exit Sub
+                                         Shown = Log.txtLog.Lines
+                                         Log.Close()
+                                     End Sub
+        AddHandler Application.Idle, Reader
+        ShowErrorLog()
+        RemoveHandler Application.Idle, Reader
+        Assert.Equal(LogEntries, Shown)
+    End Sub
+
+    <Fact>
+    Public Sub CopyInEngTools19FolderEndsAtOnceAndLogsIt()
+        Dim Run As New ProcessStartInfo("sh", "-c 'mkdir ""$D"" && cp ""$E"" ""$D"" && echo earlier > ""$D/FenvoDor.exit.log"" && mono ""$D/FenvoDor.exe"" && cat ""$D/FenvoDor.exit.log""; rm -r ""$D""'") With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        Run.EnvironmentVariables.Remove("MONO_IOMAP")
+        Run.EnvironmentVariables("D") = Path.Combine(Root, "\ENGTools19\")
+        Run.EnvironmentVariables("E") = GetType(MainForm).Assembly.Location
+        Using Program As Process = Process.Start(Run)
+            Assert.True(Program.WaitForExit(20000))
+            Assert.Equal({"earlier", "This is a newer version of the update application that will not run under the \ENGTools19\ folder."},
+                         Program.StandardOutput.ReadToEnd.Split({vbLf}, StringSplitOptions.RemoveEmptyEntries))
+        End Using
     End Sub
 End Class
