@@ -99,8 +99,15 @@ Public Class MainCheckTests
         Field("m_DownloadLastIndex").SetValue(Form, FileDownloadCount)
         Field("CurrentDownload").SetValue(Form, New GetWebFileClass(GetWebFileClass.GetWebFileType.SilentBinary))
         Form.CurrentDownload_RunWorkerCompleted(Nothing, Nothing)
+        PumpUntil(Function() CInt(Field("m_DownloadStatus").GetValue(Form)) = 0)
+    End Sub
+
+    ''' <summary>
+    ''' Runs the form's messages until Done is true, for at most 10 seconds.
+    ''' </summary>
+    Private Shared Sub PumpUntil(ByVal Done As Func(Of Boolean))
         Dim Deadline As Date = Now.AddSeconds(10)
-        While CInt(Field("m_DownloadStatus").GetValue(Form)) <> 0 And Now < Deadline
+        While Not Done() And Now < Deadline
             Application.DoEvents()
         End While
     End Sub
@@ -147,10 +154,7 @@ Public Class MainCheckTests
                                       UniqueName = Name
                                   End Sub
             Form.Show()
-            Dim Deadline As Date = Now.AddSeconds(10)
-            While Form.lblPrimary.Text <> "Tools_1 is available" And Now < Deadline
-                Application.DoEvents()
-            End While
+            PumpUntil(Function() Form.lblPrimary.Text = "Tools_1 is available")
             SaveSetting(Name, "Wait Until", "Next Date to Check", Date.Today.AddDays(1))
             Form.cboDelay.SelectedIndex = 1
             Form.cboDelay.Visible = DelayShown
