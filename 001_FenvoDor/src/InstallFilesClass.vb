@@ -56,7 +56,8 @@ Public Class InstallFilesClass
             Dest = ExpandEnvironmentStrings(Dest)
             Fold = ExpandEnvironmentStrings(Fold)
             Fold = Path.Combine(Path.Combine(SourcePath, SourceFile), Fold)
-            ' Each source folder is copied with overwrite on, and the source is then removed.
+            ' Each source folder is copied with overwrite on, and the source is then removed unless
+            ' a file failed to copy.
             If CopyDirectory(Fold, Dest, True, (L = "YES"), True) = False Then Cont = False
         Loop
         '//-------------------------------------------------------------------------
@@ -235,6 +236,7 @@ Public Class InstallFilesClass
                 FileID.Close()
             Else
                 RetCode = 0
+                If FileID IsNot Nothing Then FileID.Close()
             End If
         Catch
             RetCode = -1
@@ -318,7 +320,7 @@ Public Class InstallFilesClass
             Next
         End If
 
-        If DelSource Then
+        If DelSource And Cont Then
             Try
                 SourceDir.Delete(True)
             Catch

@@ -747,8 +747,8 @@ Module MainCode
         If Not (sAltSite.Equals("xx")) Then
 
             ' It is only worth blocking until the alternate finishes when the main site has not
-            ' already given a good result.
-            If Not (WebOK) Then
+            ' already given a good result: a file that lacks "Allow User Updates" is not one.
+            If Not (WebOK) OrElse WebIniCopy.GetString("Updates Enabled", "Allow User Updates", "xxx").ToUpper.Equals("XXX") Then
                 While GetWebFile2.AsyncGetFile.IsBusy
                     System.Windows.Forms.Application.DoEvents()
                 End While
@@ -766,9 +766,10 @@ Module MainCode
                 LogEntries.Add(GetElapsedTime & " - retrieve " & sWebTxtName & " from " & sAltSite & " DID NOT return")
             End If
 
-            ' The alternate failed or is still running, so fall back to waiting for the main
-            ' download. This loop blocks until it completes, however long that takes.
-            If Not (bUseAlternate) Then
+            ' The alternate failed, is still running or lacks "Allow User Updates", so fall back to
+            ' waiting for the main download. This loop blocks until it completes, however long that
+            ' takes.
+            If Not (bUseAlternate) OrElse WebIniCopy2.GetString("Updates Enabled", "Allow User Updates", "xxx").ToUpper.Equals("XXX") Then
                 While GetWebFile.AsyncGetFile.IsBusy
                     System.Windows.Forms.Application.DoEvents()
                 End While
@@ -883,8 +884,8 @@ Module MainCode
             ' marks a missing key and ends the scan.
             strDownloadName = t1.GetString("Updates Available", index_1.ToString("0'_Name'"), "***").Trim
             strInfo = t1.GetString("Updates Available", index_1.ToString("0'_Info'"), "").Trim
-            ' A missing _Count key comes back as 0 here.
-            Updates_to_Download = t1.GetInteger("Updates Available", index_1.ToString("0'_Count'"), 0)
+            ' A missing _Count key comes back as 1 here.
+            Updates_to_Download = t1.GetInteger("Updates Available", index_1.ToString("0'_Count'"), 1)
             ' Example parts formats: ".part00" becomes "'.part'00", so part 1 formats as
             ' ".part01". "00" has its zero first and is kept as is. A value with no zero, or one
             ' containing "none" in any case, becomes "" and sets the no-parts flag.

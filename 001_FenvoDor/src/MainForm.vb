@@ -555,13 +555,13 @@ Public Class MainForm
         GetFocus()
 
         '/// Only reset the download button if the current download is not an update
-        If FileToDownload <> "DONE" And FileToDownload <> "ALLDONE" Then
+        If FileToDownload <> "NONE" And FileToDownload <> "ALLDONE" Then
             btnDownload.Enabled = True
             cbExtraction.Visible = False
             cbManual.Visible = ManualDownloadShowDefault
         End If
 
-        btnDownload.ImageKey = "medium_checkmark.ico"
+        btnInfo.ImageKey = "medium_checkmark.ico"
         pbDownload.MarqueeAnimationSpeed = 0
         pbDownload.Visible = False
         Application.DoEvents()

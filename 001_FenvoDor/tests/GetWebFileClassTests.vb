@@ -9,9 +9,10 @@ Public Class GetWebFileClassTests
     Private Const Page As String = "<html><body>File Transfer Blocked</body></html>"
 
     ''' <summary>
-    ''' Serves one request on loopback: Content for /part01.exe, an HTML page with 403 otherwise.
+    ''' Serves one request on loopback, Delay milliseconds after it comes: Content for File, an HTML
+    ''' page with 403 otherwise.
     ''' </summary>
-    Private Shared Function Serve(ByVal Content() As Byte) As String
+    Friend Shared Function Serve(ByVal Content() As Byte, Optional ByVal File As String = "/part01.exe", Optional ByVal Delay As Integer = 0) As String
         Dim Probe As New TcpListener(IPAddress.Loopback, 0)
         Probe.Start()
         Dim Site As String = "http://127.0.0.1:" & CType(Probe.LocalEndpoint, IPEndPoint).Port & "/"
@@ -22,7 +23,8 @@ Public Class GetWebFileClassTests
         ThreadPool.QueueUserWorkItem(Sub()
                                          Dim Context As HttpListenerContext = Listener.GetContext()
                                          Dim Body() As Byte = Content
-                                         If Context.Request.Url.AbsolutePath <> "/part01.exe" Then
+                                         Thread.Sleep(Delay)
+                                         If Context.Request.Url.AbsolutePath <> File Then
                                              Context.Response.StatusCode = 403
                                              Context.Response.ContentType = "text/html; charset=utf-8"
                                              Body = Encoding.UTF8.GetBytes(Page)

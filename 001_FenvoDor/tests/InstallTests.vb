@@ -43,6 +43,9 @@ Public Class InstallTests
         Installer.AsyncInstallFiles.RunWorkerAsync(New InstallFilesClass.InstallFilesArgumentType With {.SourcePath = Root, .SourceFile = "Tools_1"})
         While Installer.AsyncInstallFiles.IsBusy
             Threading.Thread.Sleep(10)
+            For Each Warning As Form In Application.OpenForms.Cast(Of Form).ToList
+                Warning.Invoke(Sub() Warning.Close())
+            Next
         End While
         Return Installer.Result
     End Function
@@ -79,5 +82,10 @@ Public Class InstallTests
     Public Sub InstallFailsWhenAFolderCannotBeCopied()
         File.WriteAllText(Path.Combine(Root, "NotAFolder"), "")
         Assert.False(Install("[Folders To Copy]", "Folder1_Folder=Tools", "Folder1_Destination=%FENVODOR_TEST%\NotAFolder"))
+
+        Directory.CreateDirectory(Path.Combine(Root, "Dest"))
+        Process.Start("ln", "-s /nonexistent/tools.txt '" & Path.Combine(Root, "Dest", "tools.txt") & "'").WaitForExit()
+        Assert.False(Install("[Folders To Copy]", "Folder1_Folder=Tools", "Folder1_Destination=%FENVODOR_TEST%\Dest"))
+        Assert.True(File.Exists(Path.Combine(Root, "Tools_1", "Tools", "tools.txt")))
     End Sub
 End Class

@@ -69,6 +69,24 @@ Public Class MainCheckTests
         Assert.Equal(Alternate, WebSite)
         Assert.Equal("Tools_1", FileToDownload)
         Assert.True(FileDownloadNoPart)
+        Assert.Equal(1, FileDownloadCount)
+    End Sub
+
+    ''' <summary>
+    ''' One site answers at once with a list that lacks Allow User Updates, the other a second later
+    ''' with a valid one.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub ValidListIsWaitedForWhenTheOtherSiteAnswersFirstWithoutOne(ByVal MainIsValid As Boolean)
+        SaveSetting(UniqueName, "Check", "Last Warning", Date.Today)
+        Dim Invalid As String = Site("invalid", "[Updates Available]", "1_Name=Tools_0")
+        Dim Valid As String = GetWebFileClassTests.Serve(Text.Encoding.UTF8.GetBytes("[Updates Enabled]" & vbCrLf & "Allow User Updates=TRUE" & vbCrLf & "[Updates Available]" & vbCrLf & "1_Name=Tools_1"), "/" & UniqueName & ".txt", 1000)
+        Check(If(MainIsValid, Valid, Invalid), If(MainIsValid, Invalid, Valid))
+        Assert.True(DisplayForm)
+        Assert.Equal(Valid, WebSite)
+        Assert.Equal("Tools_1", FileToDownload)
     End Sub
 
     <Theory>

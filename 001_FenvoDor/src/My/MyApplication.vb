@@ -6,7 +6,9 @@ Namespace My
 Partial Friend Class MyApplication
 
     Private Sub MyApplication_Startup(ByVal sender As Object, ByVal e As Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) Handles Me.Startup
-        Dim AppMutex As New Mutex(False, "BCMoTHEISUpdates")
+        ' Static keeps the mutex referenced for the program's life, so it is not collected and
+        ' released while this copy runs.
+        Static AppMutex As New Mutex(False, "BCMoTHEISUpdates")
         ' WaitOne(0) returns at once; if another copy owns the named mutex, this copy ends.
         If Not AppMutex.WaitOne(0, False) Then
             AppMutex.Close()
