@@ -9,8 +9,8 @@ Public Class GetWebFileClassTests
     Private Const Page As String = "<html><body>File Transfer Blocked</body></html>"
 
     ''' <summary>
-    ''' Serves one request on loopback, Delay milliseconds after it comes: Content for File, an HTML
-    ''' page with 403 otherwise.
+    ''' Serves one request on loopback, Delay milliseconds after it comes, on a connection that then
+    ''' closes: Content for File, an HTML page with 403 otherwise.
     ''' </summary>
     Friend Shared Function Serve(ByVal Content() As Byte, Optional ByVal File As String = "/part01.exe", Optional ByVal Delay As Integer = 0) As String
         Dim Probe As New TcpListener(IPAddress.Loopback, 0)
@@ -24,6 +24,7 @@ Public Class GetWebFileClassTests
                                          Dim Context As HttpListenerContext = Listener.GetContext()
                                          Dim Body() As Byte = Content
                                          Thread.Sleep(Delay)
+                                         Context.Response.KeepAlive = False
                                          If Context.Request.Url.AbsolutePath <> File Then
                                              Context.Response.StatusCode = 403
                                              Context.Response.ContentType = "text/html; charset=utf-8"

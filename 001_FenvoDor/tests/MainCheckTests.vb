@@ -21,6 +21,9 @@ Public Class MainCheckTests
         Directory.CreateDirectory(Root)
         LocalFolder = Root
         UniqueName = "FenvoDorTest" & Path.GetFileNameWithoutExtension(Root)
+        ' Mono's forms context sends the workers' completions to the first thread that made one,
+        ' which need not be the test's; without it they come on the thread pool.
+        WindowsFormsSynchronizationContext.AutoInstall = False
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
