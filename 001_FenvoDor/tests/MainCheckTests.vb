@@ -155,6 +155,30 @@ Public Class MainCheckTests
     End Sub
 
     <Fact>
+    Public Sub ManualDownloadCanBeStartedAgain()
+        Dim Main As String = Site("main", "[Updates Enabled]", "Allow User Updates=TRUE", "[Updates Available]", "1_Name=Tools_1", "1_Count=2")
+        Check(Main, "")
+        Dim Confirmed As Integer = 0
+        Dim Answer As EventHandler = Sub()
+                                         For Each Box As Form In Application.OpenForms.Cast(Of Form).Where(Function(Open) Open.Visible).ToList
+                                             If Box.Text = " Please Confirm" Then Confirmed += 1
+                                             Box.DialogResult = If(Box.Text = " Please Confirm", DialogResult.Yes, DialogResult.OK)
+                                         Next
+                                     End Sub
+        AddHandler Application.Idle, Answer
+        Using Form As New MainForm
+            Form.cbManual.Checked = True
+            For Each Time As Integer In {1, 2}
+                GetType(Control).GetMethod("OnClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(Form.btnDownload, {EventArgs.Empty})
+            Next
+            Assert.True(Form.btnInstall.Enabled)
+        End Using
+        RemoveHandler Application.Idle, Answer
+        Assert.Equal(2, Confirmed)
+        Assert.Contains(Main & "Tools_1.part02.rar", File.ReadAllText(Path.Combine(TempFolder, "ManualDownload.html")))
+    End Sub
+
+    <Fact>
     Public Sub ManualDownloadPageLinksEveryFileUnderTheSite()
         Dim Page As String = CreateHTMLDownload("http://127.0.0.1:8731/", {"Tools_1.part01.exe", "Tools_1.part02.rar"})
         Assert.Contains("<a href=""http://127.0.0.1:8731/Tools_1.part01.exe"" target=""_blank"">Tools_1.part01.exe</a>", Page)
