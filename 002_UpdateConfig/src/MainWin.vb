@@ -120,7 +120,7 @@ Public Class MainWin
             ' Writes the private field directly instead of using the public RootFolder
             ' property. If the field is not found, f is Nothing, SetValue throws, and the
             ' Catch leaves the button doing nothing.
-            f.SetValue(fileDialog, CType(18, Environment.SpecialFolder))
+            f.SetValue(fileDialog, Environment.SpecialFolder.NetworkShortcuts)
             If fileDialog.ShowDialog = System.Windows.Forms.DialogResult.OK Then
                 txtScan.Text = fileDialog.SelectedPath
             End If
@@ -171,9 +171,9 @@ Public Class MainWin
     ''' only after the file is saved. Any load, parse or write error returns False.
     ''' </summary>
     Function ModifyXMLFile(ByVal fileName As String) As Boolean
-        Dim HadLoadFromRemoteSources As Boolean = False
+        Dim HadRuntime As Boolean = False
         Dim HadEnabled As Boolean = False
-        Dim foo As Boolean = False
+        Dim HadLoadFromRemoteSources As Boolean = False
         Dim xmlDoc As XmlDocument = New XmlDocument
         Dim xCo As XmlNode
         Dim xRt As XmlNode
@@ -194,11 +194,10 @@ Public Class MainWin
                 'Check runtime, if exists:
                 For Each xRt In xCo.ChildNodes
                     If xRt.Name.ToLower = "runtime" Then
-                        ' Set whenever a runtime element exists, whatever it contains.
-                        HadLoadFromRemoteSources = True
+                        HadRuntime = True
                         For Each xLF In xRt.ChildNodes
                             If xLF.Name.ToLower = "loadfromremotesources" Then
-                                foo = True
+                                HadLoadFromRemoteSources = True
                                 For Each xAt In xLF.Attributes
                                     If xAt.Name.ToLower = "enabled" Then
                                         HadEnabled = True
@@ -230,9 +229,9 @@ Public Class MainWin
                 ' Reached only when no loadFromRemoteSources element was found, because
                 ' finding one always sets HadEnabled.
                 If Not HadEnabled Then
-                    If HadLoadFromRemoteSources Then
+                    If HadRuntime Then
                         xRt = xmlDoc.SelectSingleNode("configuration/runtime")
-                        If foo Then
+                        If HadLoadFromRemoteSources Then
                             xLF = xmlDoc.SelectSingleNode("configuration/runtime/loadFromRemoteSources")
                         Else
                             xLF = xmlDoc.CreateNode("element", "loadFromRemoteSources", "")
