@@ -84,10 +84,10 @@ Module MainCode
         End Property
         Public Property NextUpdateCount As Integer
             Get
-                Return sNextCount
+                Return iNextCount
             End Get
             Set(ByVal value As Integer)
-                sNextCount = value
+                iNextCount = value
             End Set
         End Property
         Public Property NextUpdateNoPart As Boolean
@@ -117,7 +117,7 @@ Module MainCode
         Private sNextInfo As String
         Private sPartFormat As String
         Private bNoPart As Boolean
-        Private sNextCount As Integer
+        Private iNextCount As Integer
 
     End Class
 
@@ -403,28 +403,28 @@ Module MainCode
         iTempNameIndex = 0
         strUserName = Environ("USERNAME").Trim.ToUpper
         ' look for _FenvoDor.INI file or _CAiCEUpdate.INI
-        Dim f As New FileInfo(IO.Path.Combine(LocalFolder, uniquename & ".ini"))
-        Dim updateURL As String
-        Dim remoteURL As String
+        Dim f As New FileInfo(IO.Path.Combine(LocalFolder, UniqueName & ".ini"))
+        Dim alternateURL As String
+        Dim mainURL As String
         Dim reminderTimeStamp As String
         Dim updateFile As String
         ' "xx" stands for a missing or blank value throughout. An alternate of "xx" means only the
         ' main site is tried.
         If f.Exists Then
             UpdateLocations = New IniFile(f.FullName)
-            remoteURL = UpdateLocations.GetString("Update Locations", "Main", "xx")
-            updateURL = UpdateLocations.GetString("Update Locations", "Secondary", "xx")
-            updateFile = uniquename & ".txt"
-            If remoteURL = "" Then remoteURL = "xx"
-            If updateURL = "" Then updateURL = "xx"
+            mainURL = UpdateLocations.GetString("Update Locations", "Main", "xx")
+            alternateURL = UpdateLocations.GetString("Update Locations", "Secondary", "xx")
+            updateFile = UniqueName & ".txt"
+            If mainURL = "" Then mainURL = "xx"
+            If alternateURL = "" Then alternateURL = "xx"
             If updateFile = "" Then updateFile = "xx"
 
-            If updateFile <> "xx" And remoteURL <> "xx" Then
+            If updateFile <> "xx" And mainURL <> "xx" Then
                 ' valid main update name & url
-                lstRemoteFiles.Add(New WebFileClass With {.Name = updateFile, .WebSite = remoteURL, .AltSite = updateURL})
+                lstRemoteFiles.Add(New WebFileClass With {.Name = updateFile, .WebSite = mainURL, .AltSite = alternateURL})
                 ' note main update
-                LogEntries.Add(GetElapsedTime & " - main update " & updateFile & " uses main website (" & If(remoteURL = "xx", "none specified", remoteURL) & ")")
-                LogEntries.Add(GetElapsedTime & " - main update " & updateFile & " uses alternate website (" & If(updateURL = "xx", "none specified", updateURL) & ")")
+                LogEntries.Add(GetElapsedTime & " - main update " & updateFile & " uses main website (" & If(mainURL = "xx", "none specified", mainURL) & ")")
+                LogEntries.Add(GetElapsedTime & " - main update " & updateFile & " uses alternate website (" & If(alternateURL = "xx", "none specified", alternateURL) & ")")
             Else
                 LogEntries.Add(GetElapsedTime & " - main update file not found")
             End If
@@ -463,7 +463,7 @@ Module MainCode
         '
         ' if a reminder time stamp is present in the registry, and it hasn't expired, exit
         Dim currentDate As Date = Date.Today
-        reminderTimeStamp = GetSetting(uniquename, "Wait Until", "Next Date to Check", "xx")
+        reminderTimeStamp = GetSetting(UniqueName, "Wait Until", "Next Date to Check", "xx")
         ' An unreadable date is parsed as yesterday and so counts as expired. A stored date of
         ' today or later stops a silent check, while forced runs carry on. E.g. a date of tomorrow
         ' gives a difference of 1, so the check waits.
@@ -474,7 +474,7 @@ Module MainCode
             ' if there is NO reminder timestamp or if it has expired, allow user to see "All Done" update
             If 0 > DateDiff(DateInterval.Day, currentDate, ParseDate(reminderTimeStamp, currentDate.AddDays(-1))) Then
                 ' remind period expired
-                DeleteSetting(uniquename, "Wait Until", "Next Date to Check")
+                DeleteSetting(UniqueName, "Wait Until", "Next Date to Check")
                 LogEntries.Add(GetElapsedTime & " - ignore reminders period has passed, as requested by user")
             Else
                 ' remind vbAbort
@@ -487,7 +487,7 @@ Module MainCode
             End If
         End If
         'next, do a test to see if we were canceled in the last 12 hours
-        reminderTimeStamp = GetSetting(uniquename, "Check", "Last Check", "xx")
+        reminderTimeStamp = GetSetting(UniqueName, "Check", "Last Check", "xx")
         ' Last Check is written only after a site answered. An unparsable value defaults to one
         ' day back (24 hours) and expires. Silent runs need more than 12 hours since the stored
         ' time.
@@ -499,7 +499,7 @@ Module MainCode
             If DateDiff(DateInterval.Hour, ParseDate(reminderTimeStamp, Date.Now.AddDays(-1)), Date.Now) > 12 Then
                 ' more than 12 hours have expired
                 LogEntries.Add(GetElapsedTime & " - at least 12 hours have passed since last silent check with no updates")
-                DeleteSetting(uniquename, "Check", "Last Check")
+                DeleteSetting(UniqueName, "Check", "Last Check")
             Else
                 ' remind vbAbort
                 If ForceUpdate.Equals(False) And ForceWindow.Equals(False) Then
@@ -598,7 +598,7 @@ Module MainCode
         ' Reaching any site records the check time, so silent runs skip the next 12 hours even
         ' when nothing was found.
         If (bHasUpdatesDisabled Or bHasNoUpdates Or bHasUpdates) Then
-            SaveSetting(uniquename, "Check", "Last Check", Date.Now.ToString)
+            SaveSetting(UniqueName, "Check", "Last Check", Date.Now.ToString)
             If ForceUpdate OrElse ForceWindow Then
                 If My.Computer.Keyboard.CtrlKeyDown AndAlso My.Computer.Keyboard.ShiftKeyDown Then
                     ShowErrorLog()
@@ -614,7 +614,7 @@ Module MainCode
 
         'get previous warning date
         Dim currentDate2 As Date = Date.Today
-        reminderTimeStamp = GetSetting(uniquename, "Check", "Last Warning", "xx")
+        reminderTimeStamp = GetSetting(UniqueName, "Check", "Last Warning", "xx")
         ' With no previous warning, warn now. An unparsable date defaults to eight days back so
         ' the warning shows. Otherwise silent runs warn at most once per 7 days.
         If reminderTimeStamp = "xx" Then
@@ -633,7 +633,7 @@ Module MainCode
             ' show warning
             LogEntries.Add(GetElapsedTime & " - unable to check for updates, display warning and set new delay")
             ' Stores today's date, so the 7-day count runs in whole days.
-            SaveSetting(uniquename, "Check", "Last Warning", currentDate2)
+            SaveSetting(UniqueName, "Check", "Last Warning", currentDate2)
             If MsgBoxResult.Ok = MsgBox("Unable to check for updates. This requires an internet connection and access to a Fabrikam website." & vbLf & vbLf & _
                                             "Click OK for detailed information.", vbOKCancel Or MsgBoxStyle.Information, "Warning") Then
                 ShowErrorLog()
@@ -667,10 +667,10 @@ Module MainCode
     Private Sub GetWebINI(ByVal sWebTxtName As String, ByRef sWebSite As String, ByVal sAltSite As String, ByRef sFilename As String, ByRef sProcess As String, ByRef sFriendly As String)
         'this can result in a blank webIni file, yet the download returns true
         'make temp file copy - primary
-        Dim GetWebFile As New GetWebFileClass(1)
+        Dim GetWebFile As New GetWebFileClass(GetWebFileClass.GetWebFileType.MainList)
         Dim GetFileArguments As New GetWebFileClass.WebFileArgumentType
         'make temp file copy - alternate 
-        Dim GetWebFile2 As New GetWebFileClass(2)
+        Dim GetWebFile2 As New GetWebFileClass(GetWebFileClass.GetWebFileType.AlternateList)
         Dim GetFileArguments2 As New GetWebFileClass.WebFileArgumentType
         'make temp file 
         Dim WebIniCopy As IniFile
@@ -861,8 +861,7 @@ Module MainCode
         ' key update_#_name (can contain paths)
         ' key download_info is short sentence about the update, and are comma delimited
         ' key update_#_count defaults to 1 if key is not present
-        Dim Updates_to_Download As Integer
-        Dim strIndex As String
+        Dim DownloadCount As Integer
         Dim strDownloadName As String
         Dim strInfo As String
         Dim strRestricted As String
@@ -870,26 +869,25 @@ Module MainCode
         Dim bIsRestricted As Boolean
         Dim bNoParts As Boolean
         Dim w As WebFileClass
-        Dim t1 As IniFile
-        Dim bIsValidation As Boolean = True
+        Dim UpdateList As IniFile
 
         w = lstRemoteFiles(intCurrentFile)
 
-        t1 = New IniFile(IO.Path.Combine(TempFolder, w.INIFile))
-        Dim index_1 As Integer = 0
+        UpdateList = New IniFile(IO.Path.Combine(TempFolder, w.INIFile))
+        Dim Index As Integer = 0
 
         While True
-            index_1 += 1
+            Index += 1
             ' The format "0'_Name'" builds the key, e.g. index 3 reads "3_Name". The default "***"
             ' marks a missing key and ends the scan.
-            strDownloadName = t1.GetString("Updates Available", index_1.ToString("0'_Name'"), "***").Trim
-            strInfo = t1.GetString("Updates Available", index_1.ToString("0'_Info'"), "").Trim
+            strDownloadName = UpdateList.GetString("Updates Available", Index.ToString("0'_Name'"), "***").Trim
+            strInfo = UpdateList.GetString("Updates Available", Index.ToString("0'_Info'"), "").Trim
             ' A missing _Count key comes back as 1 here.
-            Updates_to_Download = t1.GetInteger("Updates Available", index_1.ToString("0'_Count'"), 1)
+            DownloadCount = UpdateList.GetInteger("Updates Available", Index.ToString("0'_Count'"), 1)
             ' Example parts formats: ".part00" becomes "'.part'00", so part 1 formats as
             ' ".part01". "00" has its zero first and is kept as is. A value with no zero, or one
             ' containing "none" in any case, becomes "" and sets the no-parts flag.
-            strParts = t1.GetString("Updates Available", index_1.ToString("0'_Parts'"), ".part00").Trim
+            strParts = UpdateList.GetString("Updates Available", Index.ToString("0'_Parts'"), ".part00").Trim
 
             ' add quotes around the prefix b4 where the first zero shows up
             ' if removal of the zeros results in no format, then prefix will be "NONE". 
@@ -905,7 +903,7 @@ Module MainCode
             End If
             bNoParts = strParts.Equals("")
             ' A missing or blank _Restricted key makes the update apply to every user.
-            strRestricted = t1.GetString("Updates Available", index_1.ToString("0'_Restricted'"), UserName)
+            strRestricted = UpdateList.GetString("Updates Available", Index.ToString("0'_Restricted'"), UserName)
             If strRestricted = "" Then
                 strRestricted = UserName
             End If
@@ -919,7 +917,7 @@ Module MainCode
                 ' A missing 1_Name means the list has no updates at all (NONE). A missing later
                 ' key means every listed update was already applied or is not for this user
                 ' (ALLDONE).
-                If index_1 = 1 Then
+                If Index = 1 Then
                     ' this is the 1st item
                     LogEntries.Add(GetElapsedTime & " - no updates found")
                     w.NextUpdateName = "NONE"
@@ -941,7 +939,7 @@ Module MainCode
                     LogEntries.Add(GetElapsedTime & " - possible update found - " & strDownloadName & " - validated")
                     w.NextUpdateName = strDownloadName
                     w.NextUpdateInfo = strInfo
-                    w.NextUpdateCount = Updates_to_Download
+                    w.NextUpdateCount = DownloadCount
                     w.NextUpdateNoPart = bNoParts
                     w.NextUpdatePartFormat = strParts
                     Exit While
@@ -958,13 +956,13 @@ Module MainCode
 
     Private Sub TestInternetProxy()
         'from http://www.pcmag.com/article2/0,4149,12319,00.asp
-        Dim oType As RegistryKey
-        oType = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Internet Settings")
+        Dim InternetSettings As RegistryKey
+        InternetSettings = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows\CurrentVersion\Internet Settings")
         ' A missing ProxyEnable value reads as 0, meaning no proxy. The result is kept in IPResult
         ' until tested again.
-        IPResult = (CInt(oType.GetValue("ProxyEnable", 0)) <> 0)
+        IPResult = (CInt(InternetSettings.GetValue("ProxyEnable", 0)) <> 0)
         IPChecked = True
-        oType.Close()
+        InternetSettings.Close()
     End Sub
 
     Public Function InternetProxyEnabled() As Boolean
@@ -976,7 +974,7 @@ Module MainCode
         ' comes here AFTER _FenvoDor.ini has been created in folder above
 
         ' create a temp folder for copied zip files & extracted files
-        Dim tfolder As New DirectoryInfo(IO.Path.Combine(Environ$("TEMP"), uniquename))
+        Dim tfolder As New DirectoryInfo(IO.Path.Combine(Environ$("TEMP"), UniqueName))
 
         Try
             If Not (tfolder.Exists) Then
