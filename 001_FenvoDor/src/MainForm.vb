@@ -152,9 +152,9 @@ Public Class MainForm
 
                 If CurrentDownload.ResponseHTML <> "" Then
                     'File transfer blocked
-                    Dim formHTXMLViewer As New HTMLViewer
-                    formHTXMLViewer.WebBrowser1.DocumentStream = New MemoryStream(Encoding.UTF8.GetBytes(CurrentDownload.ResponseHTML))
-                    formHTXMLViewer.Show()
+                    Dim formHTMLViewer As New HTMLViewer
+                    formHTMLViewer.WebBrowser1.DocumentStream = New MemoryStream(Encoding.UTF8.GetBytes(CurrentDownload.ResponseHTML))
+                    formHTMLViewer.Show()
                 End If
 
                 lblSecondary.Text = "Unable to download all files ..."
@@ -274,8 +274,8 @@ Public Class MainForm
         If (Installing = True) Then Exit Sub
         Installing = True
 
-        Dim NoSuccess As Boolean
-        Dim NewFileCopy As New ExtractFilesClass
+        Dim FocusTaken As Boolean
+        Dim NewFileExtract As New ExtractFilesClass
         Dim NewArgs As New ExtractFilesClass.ExtractFilesArgumentType
         Dim NewFileInstall As New InstallFilesClass
         Dim NewInstallArgs As New InstallFilesClass.InstallFilesArgumentType
@@ -363,22 +363,22 @@ Public Class MainForm
             lblSecondary.Text = "Extracting files ..."
             lblSecondary.Refresh()
 
-            NoSuccess = False
+            FocusTaken = False
 
             NewArgs.SourcePath = ExtFile
             NewArgs.DestinationPath = If(ManualDownloadPath = "", TempFolder, ManualDownloadPath)
             NewArgs.ExtractionType = If(cbExtraction.Checked, 1, 0)
-            NewFileCopy.AsyncExtractFiles.RunWorkerAsync(NewArgs)
+            NewFileExtract.AsyncExtractFiles.RunWorkerAsync(NewArgs)
             '' Wait for thread to complete
-            While NewFileCopy.AsyncExtractFiles.IsBusy
-                If Not IsForegroundWindow And NoSuccess = False Then
+            While NewFileExtract.AsyncExtractFiles.IsBusy
+                If Not IsForegroundWindow And FocusTaken = False Then
                     GetFocus()
-                    NoSuccess = True
+                    FocusTaken = True
                 End If
                 Application.DoEvents()
             End While
 
-            If NewFileCopy.Result Then
+            If NewFileExtract.Result Then
 
                 'If copy is successful
                 LogEntries.Add(GetElapsedTime(0) & " - copying files to final destination")
@@ -434,8 +434,6 @@ Public Class MainForm
                         Try
                             Dim sp = Path.Combine(LocalFolder, UniqueName)
                             If File.Exists(sp & ".new") Then
-                                Dim infile = New FileInfo(sp & ".new")
-                                Dim outfile = New FileInfo(sp & ".exe")
                                 If File.Exists(sp & ".old") Then File.Delete(sp & ".old")
                                 Try
                                     File.Delete(sp & ".exe")
