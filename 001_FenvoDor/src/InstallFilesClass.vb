@@ -41,7 +41,7 @@ Public Class InstallFilesClass
         Dim CurIn As String
         Dim Fold As String
         Dim Dest As String
-        Dim L As String
+        Dim Clean As String
         ' Keys are numbered from 1 (Folder1, Folder2, ...), and the first missing number ends the
         ' list, so a gap hides every later entry.
         Do
@@ -50,7 +50,7 @@ Public Class InstallFilesClass
             Fold = ftc.GetString("Folders To Copy", CurIn & "_Folder", "")
             Dest = ftc.GetString("Folders To Copy", CurIn & "_Destination", "")
             ' Clean is on only when the value is YES in any letter case.
-            L = UCase(ftc.GetString("Folders To Copy", CurIn & "_Clean", "No"))
+            Clean = UCase(ftc.GetString("Folders To Copy", CurIn & "_Clean", "No"))
             ' An entry that lacks either its folder or its destination also ends the list.
             If Fold = "" Or Dest = "" Then Exit Do
             Dest = ExpandEnvironmentStrings(Dest)
@@ -58,7 +58,7 @@ Public Class InstallFilesClass
             Fold = Path.Combine(Path.Combine(SourcePath, SourceFile), Fold)
             ' Each source folder is copied with overwrite on, and the source is then removed unless
             ' a file failed to copy.
-            If CopyDirectory(Fold, Dest, True, (L = "YES"), True) = False Then Cont = False
+            If CopyDirectory(Fold, Dest, True, (Clean = "YES"), True) = False Then Cont = False
         Loop
         '//-------------------------------------------------------------------------
         '//------------------------Delete Files-------------------------------------
@@ -168,56 +168,57 @@ Public Class InstallFilesClass
         ' A token followed by a backslash is replaced first, so it does not leave a doubled
         ' separator. With LocalFolder "C:\App", "<UPDATEPROGRAM.LOCATION>\bin" becomes
         ' "C:\App\bin" and a bare token becomes "C:\App".
-        Dim c1 As String = "<UPDATEPROGRAM.LOCATION>"
+        Dim Token As String = "<UPDATEPROGRAM.LOCATION>"
 
-        Dim s1 As String = sInput
-        Dim s3 As String = LocalFolder
-        If s3.EndsWith("\") = False Then s3 = s3 & "\"
-        Do While s1.Contains(c1 & "\")
-            s1 = s1.Replace(c1 & "\", s3)
+        Dim Remaining As String = sInput
+        Dim Location As String = LocalFolder
+        If Location.EndsWith("\") = False Then Location = Location & "\"
+        Do While Remaining.Contains(Token & "\")
+            Remaining = Remaining.Replace(Token & "\", Location)
         Loop
-        s3 = Left(s3, s3.Length - 1)
-        Do While s1.Contains(c1)
-            s1 = s1.Replace(c1, s3)
+        Location = Left(Location, Location.Length - 1)
+        Do While Remaining.Contains(Token)
+            Remaining = Remaining.Replace(Token, Location)
         Loop
 
-        Dim s2, i As Integer
-        Dim [iS] As String = Nothing
-        Dim s As String = ""
-        s2 = InStr(s1, "%")
-        i = InStr(s2 + 1, s1, "%")
+        Dim VarStart, VarEnd As Integer
+        Dim VarName As String
+        Dim Value As String = Nothing
+        Dim Result As String = ""
+        VarStart = InStr(Remaining, "%")
+        VarEnd = InStr(VarStart + 1, Remaining, "%")
 
         ' Each %NAME% pair is replaced by its value plus a backslash, and one leading backslash is
         ' dropped from the rest. "%TEMP%\x" therefore gets a single separator. A lone % is left as
         ' it is.
-        Do While s2 > 0 And i > s2
-            If s2 > 1 Then s = s & Left(s1, s2 - 1)
-            s1 = Mid(s1, s2 + 1)
-            i = InStr(s1, "%")
-            s3 = Left(s1, i - 1)
-            s1 = Mid(s1, i + 1)
-            [iS] = Trim(Environ(s3))
+        Do While VarStart > 0 And VarEnd > VarStart
+            If VarStart > 1 Then Result = Result & Left(Remaining, VarStart - 1)
+            Remaining = Mid(Remaining, VarStart + 1)
+            VarEnd = InStr(Remaining, "%")
+            VarName = Left(Remaining, VarEnd - 1)
+            Remaining = Mid(Remaining, VarEnd + 1)
+            Value = Trim(Environ(VarName))
             ' If any variable is unset or blank, expansion stops and sInput is returned as passed
             ' in.
-            If [iS] = "" Then
-                s1 = sInput
-                s = ""
+            If Value = "" Then
+                Remaining = sInput
+                Result = ""
                 Exit Do
             End If
-            s = s & [iS]
-            If Right(s, 1) <> "\" Then s = s & "\"
-            If Left(s1, 1) = "\" Then s1 = Mid(s1, 2)
-            s2 = InStr(s1, "%")
-            i = InStr(s2 + 1, s1, "%")
+            Result = Result & Value
+            If Right(Result, 1) <> "\" Then Result = Result & "\"
+            If Left(Remaining, 1) = "\" Then Remaining = Mid(Remaining, 2)
+            VarStart = InStr(Remaining, "%")
+            VarEnd = InStr(VarStart + 1, Remaining, "%")
 
         Loop
-        s = s & s1
-        Return s
+        Result = Result & Remaining
+        Return Result
     End Function
 
     Private Function ShellOptWaitParams(ByVal Pathname As String, ByVal Parameters As String, ByVal WorkingPath As String, Optional ByVal Wait As Boolean = True) As Boolean
 
-        Dim FileID As Process
+        Dim Proc As Process
         Dim RetCode As Long
         Dim info As New ProcessStartInfo
 
@@ -228,15 +229,15 @@ Public Class InstallFilesClass
 
 
         Try
-            FileID = Process.Start(info)
+            Proc = Process.Start(info)
 
             If Wait Then
-                FileID.WaitForExit()
-                RetCode = FileID.ExitCode
-                FileID.Close()
+                Proc.WaitForExit()
+                RetCode = Proc.ExitCode
+                Proc.Close()
             Else
                 RetCode = 0
-                If FileID IsNot Nothing Then FileID.Close()
+                If Proc IsNot Nothing Then Proc.Close()
             End If
         Catch
             RetCode = -1
