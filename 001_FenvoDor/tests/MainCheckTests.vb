@@ -120,16 +120,18 @@ Public Class MainCheckTests
         Field("m_DownloadLastIndex").SetValue(Form, FileDownloadCount)
         Field("CurrentDownload").SetValue(Form, New GetWebFileClass(GetWebFileClass.GetWebFileType.SilentBinary))
         Form.CurrentDownload_RunWorkerCompleted(Nothing, Nothing)
-        PumpUntil(Function() CInt(Field("m_DownloadStatus").GetValue(Form)) = 0)
+        PumpUntil(Function() CInt(Field("m_DownloadStatus").GetValue(Form)) = 0, False)
     End Sub
 
     ''' <summary>
-    ''' Runs the form's messages until Done is true, for at most 10 seconds.
+    ''' Runs the form's messages until Done is true, for at most 10 seconds. Without Pump it only
+    ''' waits: completions that start the form's timer on the thread pool must not race a pump
+    ''' reading the timer list.
     ''' </summary>
-    Private Shared Sub PumpUntil(ByVal Done As Func(Of Boolean))
+    Private Shared Sub PumpUntil(ByVal Done As Func(Of Boolean), Optional ByVal Pump As Boolean = True)
         Dim Deadline As Date = Now.AddSeconds(10)
         While Not Done() And Now < Deadline
-            Application.DoEvents()
+            If Pump Then Application.DoEvents() Else Threading.Thread.Sleep(10)
         End While
     End Sub
 
