@@ -120,7 +120,7 @@ Public Class MainCheckTests
         Field("m_DownloadLastIndex").SetValue(Form, FileDownloadCount)
         Field("CurrentDownload").SetValue(Form, New GetWebFileClass(GetWebFileClass.GetWebFileType.SilentBinary))
         Form.CurrentDownload_RunWorkerCompleted(Nothing, Nothing)
-        PumpUntil(Function() CInt(Field("m_DownloadStatus").GetValue(Form)) = 0, False)
+        PumpUntil(Function() CInt(Field("m_DownloadStatus").GetValue(Form)) = 0, Pump:=False)
     End Sub
 
     ''' <summary>
